@@ -30,6 +30,9 @@ Public Class Daisy
         ' Every command goes through this port. With the parameterless constructor it stays
         ' Nothing until Init runs.
         mDaisy = New SerialPort(portName, baudRate, parity, dataBits, stopBits)
+        ' Latin-1 reads each byte 00-FF as one character, so the status bytes, whose bit 7 is
+        ' set, come back unchanged.
+        mDaisy.Encoding = System.Text.Encoding.Latin1
     End Sub
 
     Public Sub New()
@@ -290,12 +293,12 @@ Public Class Daisy
         ' group.
         If Not String.IsNullOrWhiteSpace(Text2) Then Text2 = vbLf & Left(Text2, 28)
 
-        Dim sSingleCH As String = ""
+        Dim sSingleCH As String = "*" & QTY.ToString()
         Dim sPercent As String = "" : If Percent <> 0 Then sPercent = "," & Percent
         Dim sNetto As String = "" : If Netto <> 0 Then sNetto = "$" & Netto
 
         ' The Price is converted with the current culture, so the decimal separator follows the
-        ' thread culture. Sale("A", 1.5D, "+", "Bread") sends "Bread" TAB "A+1.5". A percent is
+        ' thread culture. Sale("A", 1.5D, "+", "Bread") sends "Bread" TAB "A+1.5*1". A percent is
         ' added as ",N" and a netto value as "$N", each only when nonzero.
         Dim sData As String = Text1 & Text2 & vbTab & TaxGr & Sigh & Price & sSingleCH & sPercent & sNetto
 
@@ -341,7 +344,18 @@ Public Class Daisy
         Dim sPercent As String = Percent
         If Percent <> 0 Then sPercent = "," & sPercent
         ' The two flags are sent as the digits 1 or 0, show-subtotal first.
-        SendAndReceive(Commands.SubTotal, String.Format("{0}{1}{2}", If(ShowSubTotal = True, 1, 0), If(ShowOnExternalDisplay = True, 1, 0), sPercent))
+        Dim bRes As Byte() = SendAndReceive(Commands.SubTotal, String.Format("{0}{1}{2}", If(ShowSubTotal = True, 1, 0), If(ShowOnExternalDisplay = True, 1, 0), sPercent))
+        If bRes IsNot Nothing Then
+            ' The answer is "subtotal,tax-free,A,B,V,G". A field that is missing leaves its ByRef
+            ' argument as it was.
+            Dim sums As String() = Split(System.Text.ASCIIEncoding.ASCII.GetString(bRes), ",")
+            If sums.Length > 0 Then Decimal.TryParse(sums(0), SubTotal)
+            If sums.Length > 1 Then Decimal.TryParse(sums(1), Tax_Free)
+            If sums.Length > 2 Then Decimal.TryParse(sums(2), Tax1)
+            If sums.Length > 3 Then Decimal.TryParse(sums(3), Tax2)
+            If sums.Length > 4 Then Decimal.TryParse(sums(4), Tax3)
+            If sums.Length > 5 Then Decimal.TryParse(sums(5), Tax4)
+        End If
     End Sub
 
     ' 53 <TEXT>:<TEXT><SEP><PAYMENTCODE><VALUE> 
@@ -435,7 +449,7 @@ Public Class Daisy
     Private Function ParseResponseData(ByVal response As String) As Byte()
         ' An empty or whitespace-only read counts as "no data" and returns Nothing.
         If String.IsNullOrWhiteSpace(response) Then Return Nothing
-        Dim vComData() As Byte = System.Text.ASCIIEncoding.ASCII.GetBytes(response)
+        Dim vComData() As Byte = mDaisy.Encoding.GetBytes(response)
         Dim index As Integer = Array.FindIndex(vComData, 0, Function(x As Byte)
                                                                 Return x = 1
                                                             End Function)
@@ -443,7 +457,7 @@ Public Class Daisy
         ' previous buffer instead of adding to it.
         While index = -1
             response = mDaisy.ReadExisting
-            vComData = System.Text.ASCIIEncoding.ASCII.GetBytes(response)
+            vComData = mDaisy.Encoding.GetBytes(response)
             index = Array.FindIndex(vComData, 0, Function(x As Byte)
                                                      Return x = 1
                                                  End Function)

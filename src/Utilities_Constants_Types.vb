@@ -158,9 +158,6 @@ Partial Public Module Utilities
 
         INVALID_OPERATOR_NUMBER = 200  ' /* Opeator number must be between 1 and 20 */
 
-        ''' <summary>
-        ''' GetMessage has no Case for 201, so this code yields "Unknown Error".
-        ''' </summary>
         INVALID_OPERATOR_PASSWORD = 201  ' Operator password must not be repeated, and must be between 0 and 99999999 */
 
         '/* OPY ERRORS  */

@@ -25,8 +25,8 @@ Partial Public Module Utilities
             msg = "ECR Error: "
         End If
 
-        ' Case values match FDStatusCodes. Codes with no Case, such as 0 (SUCCESS), 201 and the -1
-        ' of a message-only DaisyException, fall to Case Else.
+        ' Case values match FDStatusCodes. Codes with no Case, such as 0 (SUCCESS) and the -1 of a
+        ' message-only DaisyException, fall to Case Else.
         Select Case ErrCode
 
             Case 1
@@ -281,11 +281,17 @@ Partial Public Module Utilities
                 Exit Select
             Case 200
                 If ErrMsgLang = ErrMessageLanguage.Georgian Then
-                    ' Only 200 is covered here; INVALID_OPERATOR_PASSWORD (201) falls to Case
-                    ' Else.
                     i = "Opeator number must be between 1 and 20"
                 Else
                     i = "Opeator number must be between 1 and 20"
+                End If
+
+                Exit Select
+            Case 201
+                If ErrMsgLang = ErrMessageLanguage.Georgian Then
+                    i = "Operator password must not be repeated, and must be between 0 and 99999999"
+                Else
+                    i = "Operator password must not be repeated, and must be between 0 and 99999999"
                 End If
 
                 Exit Select

@@ -17,4 +17,10 @@ Public Class DaisyChecksTests
         Assert.Throws(Of DaisyException)(Sub() Call New Daisy().Connect())
     End Sub
 
+    <Fact>
+    Public Sub ThePasswordCheckHasItsOwnMessage()
+        Assert.Equal("ECR Error: [201] Operator password must not be repeated, and must be between 0 and 99999999",
+                     Assert.Throws(Of DaisyException)(Sub() Call New Daisy().OperatorLogin(1, "1234567")).Message)
+    End Sub
+
 End Class

@@ -51,7 +51,7 @@ Public Class DeviceTests
                 Assert.Equal({1, 1}, {all, fiscal})
                 Assert.Equal("1", daisy.LastDocNumber())
             End Sub)
-        Assert.Contains("0 1,123456" & vbLf & "1 Bread | A+2" & vbLf & "4 Milk | B+3*2", paper.Replace(vbCr, ""))
+        Assert.Contains(String.Join(Environment.NewLine, {"0 1,123456", "1 Bread | A+2*1", "4 Milk | B+3*2"}), paper)
     End Sub
 
     <Fact>
@@ -153,6 +153,41 @@ Public Class DeviceTests
         Assert.Contains("e 2,0000,1234", paper)
         Assert.Contains("i 2 Anna Maria Beridze-L" & Environment.NewLine, paper)
         Assert.Contains("h 2,1234", paper)
+    End Sub
+
+    <Fact>
+    Public Sub SaleSendsItsQuantity()
+        Dim items As New List(Of Item) From {New Item With {.productCode = "7", .productName = "Eggs", .TaxGrp = "A", .Price = 2D, .Qty = 3}}
+        Dim code As String = "", change As Decimal
+        Dim paper As String = OnDevice(Sub(daisy)
+                                           daisy.OperatorLogin(1, "1")
+                                           daisy.PrintReceipt(items, AmountCash:=10D, PaidCode:=code, Change:=change, ShowOnDisplay:=False)
+                                       End Sub)
+        Assert.Equal(("R", 4D), (code, change))
+        Assert.Contains("1 7 / Eggs | A+2*3", paper)
+    End Sub
+
+    <Fact>
+    Public Sub SubTotalGivesTheSumAndEachGroupsPart()
+        OnDevice(Sub(daisy)
+                     Dim sums As Decimal() = {-1, -1, -1, -1, -1, -1}
+                     daisy.OperatorLogin(1, "1")
+                     daisy.Sale("A", 2D)
+                     daisy.SaleAndDisplay(1.5D, "B", QTY:=2)
+                     daisy.Sale(" ", 1D)
+                     daisy.SubTotal(sums(0), sums(1), sums(2), sums(3), sums(4), sums(5))
+                     Assert.Equal({6D, 1D, 2D, 3D, 0D, 0D}, sums)
+                 End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub FDStatusGivesTheSixStatusBytesWithTheFiscalReceiptBit()
+        OnDevice(Sub(daisy)
+                     daisy.OperatorLogin(1, "1")
+                     Assert.Equal(New Byte() {&H80, &H80, &H88, &H80, &H80, &H80}, daisy.FDStatus())
+                     daisy.OperatorLogout()
+                     Assert.Equal(New Byte() {&H80, &H80, &H80, &H80, &H80, &H80}, daisy.FDStatus())
+                 End Sub)
     End Sub
 
 End Class
