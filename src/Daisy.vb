@@ -172,10 +172,8 @@ Public Class Daisy
     ''' Function that builds the request and returns it as array of bytes
     ''' </summary>
     Private Function BuildRequest(ByVal CMD As Byte, Optional ByVal Data As String = "") As Byte()
-        ' Each character is first encoded as UTF-16 little-endian, two bytes per character with
-        ' the low byte first, so only the low byte is sent.
-        Dim baData As Byte() = System.Text.Encoding.Unicode.GetBytes(Data)
-        baData = RemoveSecondBytes(baData)
+        ' Each character is sent as one byte of code page 1251, so Cyrillic text prints as written.
+        Dim baData As Byte() = System.Text.CodePagesEncodingProvider.Instance.GetEncoding(1251).GetBytes(Data)
         'pack len = len + seq + cmd + data(mlen) + sep + Offset
         SENDPACK_LEN = LenLEN + LenSEQ + LenCMD + baData.Length + LenSEP + Offset
         SEQ = GetSequence()
@@ -275,12 +273,12 @@ Public Class Daisy
         End If
         ' Sent as "id,password", for example "3,1234".
         Dim bResp As Byte() = SendAndReceive(Commands.OpenFiscal, String.Format("{0},{1}", OperatorID, OperatorPassword))
-        If bResp IsNot Nothing AndAlso bResp.Length >= 8 Then
-            ' The first eight data bytes are read as two Int32 values with BitConverter, which
-            ' uses the machine's byte order. On shorter replies the ByRef arguments keep their
-            ' values.
-            AllReceipt = BitConverter.ToInt32(bResp, 0)
-            FiscReceipt = BitConverter.ToInt32(bResp, 4)
+        If bResp IsNot Nothing Then
+            ' The answer is "all,fiscal", the two receipt counters as text. A counter that is
+            ' missing leaves its ByRef argument as it was.
+            Dim counters As String() = Split(System.Text.Encoding.ASCII.GetString(bResp), ",")
+            If counters.Length > 0 Then Integer.TryParse(counters(0), AllReceipt)
+            If counters.Length > 1 Then Integer.TryParse(counters(1), FiscReceipt)
         End If
     End Sub
 
@@ -293,14 +291,14 @@ Public Class Daisy
         ' group.
         If Not String.IsNullOrWhiteSpace(Text2) Then Text2 = vbLf & Left(Text2, 28)
 
-        Dim sSingleCH As String = "*" & QTY.ToString()
-        Dim sPercent As String = "" : If Percent <> 0 Then sPercent = "," & Percent
-        Dim sNetto As String = "" : If Netto <> 0 Then sNetto = "$" & Netto
+        Dim sSingleCH As String = "*" & QTY.ToString(CultureInfo.InvariantCulture)
+        Dim sPercent As String = "" : If Percent <> 0 Then sPercent = "," & Percent.ToString(CultureInfo.InvariantCulture)
+        Dim sNetto As String = "" : If Netto <> 0 Then sNetto = "$" & Netto.ToString(CultureInfo.InvariantCulture)
 
-        ' The Price is converted with the current culture, so the decimal separator follows the
-        ' thread culture. Sale("A", 1.5D, "+", "Bread") sends "Bread" TAB "A+1.5*1". A percent is
+        ' Numbers are written with a decimal point whatever the thread culture, since a comma
+        ' separates fields. Sale("A", 1.5D, "+", "Bread") sends "Bread" TAB "A+1.5*1". A percent is
         ' added as ",N" and a netto value as "$N", each only when nonzero.
-        Dim sData As String = Text1 & Text2 & vbTab & TaxGr & Sigh & Price & sSingleCH & sPercent & sNetto
+        Dim sData As String = Text1 & Text2 & vbTab & TaxGr & Sigh & Price.ToString(CultureInfo.InvariantCulture) & sSingleCH & sPercent & sNetto
 
         SendAndReceive(Commands.Sale, sData)
     End Sub
@@ -308,12 +306,12 @@ Public Class Daisy
     Public Sub SaleAndDisplay(ByVal Price As Decimal, ByVal TaxGr As String, Optional ByVal Sigh As String = "+", Optional ByVal Text1 As String = "", Optional ByVal QTY As Decimal = 1, Optional ByVal Percent As Decimal = 0, Optional ByVal Netto As Decimal = 0)
         ' The quantity always follows "*". Price 2.40, group "B", qty 3 and text "Milk" send
         ' "Milk" TAB "B+2.40*3".
-        Dim sSingleCH As String = "*" & QTY.ToString()
-        Dim sPercent As String = "" : If Percent <> 0 Then sPercent = "," & Percent
-        Dim sNetto As String = "" : If Netto <> 0 Then sNetto = "$" & Netto
+        Dim sSingleCH As String = "*" & QTY.ToString(CultureInfo.InvariantCulture)
+        Dim sPercent As String = "" : If Percent <> 0 Then sPercent = "," & Percent.ToString(CultureInfo.InvariantCulture)
+        Dim sNetto As String = "" : If Netto <> 0 Then sNetto = "$" & Netto.ToString(CultureInfo.InvariantCulture)
 
         If Not String.IsNullOrWhiteSpace(Text1) Then Text1 = Left(Text1, 28)
-        Dim sData As String = Text1 & vbTab & TaxGr & Sigh & Price & sSingleCH & sPercent & sNetto
+        Dim sData As String = Text1 & vbTab & TaxGr & Sigh & Price.ToString(CultureInfo.InvariantCulture) & sSingleCH & sPercent & sNetto
 
         SendAndReceive(Commands.SaleAndDisplay, sData)
     End Sub
@@ -341,20 +339,20 @@ Public Class Daisy
     ' <ENABLEDIS> - can be 0 for no display of subtotal or 1 to display subtotal on external display Bulgarian - showOnDisplay
     ' <PERCENT>,<VALUE> - format is ',NN' or ',N.N' – meaning discount for whole sale
     Public Sub SubTotal(ByRef SubTotal As Decimal, ByRef Tax_Free As Decimal, ByRef Tax1 As Decimal, ByRef Tax2 As Decimal, ByRef Tax3 As Decimal, ByRef Tax4 As Decimal, Optional ByVal ShowSubTotal As Boolean = True, Optional ByVal ShowOnExternalDisplay As Boolean = True, Optional ByVal Percent As Decimal = 0)
-        Dim sPercent As String = Percent
-        If Percent <> 0 Then sPercent = "," & sPercent
+        Dim sPercent As String = ""
+        If Percent <> 0 Then sPercent = "," & Percent.ToString(CultureInfo.InvariantCulture)
         ' The two flags are sent as the digits 1 or 0, show-subtotal first.
         Dim bRes As Byte() = SendAndReceive(Commands.SubTotal, String.Format("{0}{1}{2}", If(ShowSubTotal = True, 1, 0), If(ShowOnExternalDisplay = True, 1, 0), sPercent))
         If bRes IsNot Nothing Then
             ' The answer is "subtotal,tax-free,A,B,V,G". A field that is missing leaves its ByRef
             ' argument as it was.
             Dim sums As String() = Split(System.Text.ASCIIEncoding.ASCII.GetString(bRes), ",")
-            If sums.Length > 0 Then Decimal.TryParse(sums(0), SubTotal)
-            If sums.Length > 1 Then Decimal.TryParse(sums(1), Tax_Free)
-            If sums.Length > 2 Then Decimal.TryParse(sums(2), Tax1)
-            If sums.Length > 3 Then Decimal.TryParse(sums(3), Tax2)
-            If sums.Length > 4 Then Decimal.TryParse(sums(4), Tax3)
-            If sums.Length > 5 Then Decimal.TryParse(sums(5), Tax4)
+            If sums.Length > 0 Then Decimal.TryParse(sums(0), NumberStyles.Number, CultureInfo.InvariantCulture, SubTotal)
+            If sums.Length > 1 Then Decimal.TryParse(sums(1), NumberStyles.Number, CultureInfo.InvariantCulture, Tax_Free)
+            If sums.Length > 2 Then Decimal.TryParse(sums(2), NumberStyles.Number, CultureInfo.InvariantCulture, Tax1)
+            If sums.Length > 3 Then Decimal.TryParse(sums(3), NumberStyles.Number, CultureInfo.InvariantCulture, Tax2)
+            If sums.Length > 4 Then Decimal.TryParse(sums(4), NumberStyles.Number, CultureInfo.InvariantCulture, Tax3)
+            If sums.Length > 5 Then Decimal.TryParse(sums(5), NumberStyles.Number, CultureInfo.InvariantCulture, Tax4)
         End If
     End Sub
 
@@ -377,18 +375,18 @@ Public Class Daisy
         Dim sPayment As String = ""
         If Not String.IsNullOrWhiteSpace(Payment) Then sPayment = Payment ' "<SEP><PAYMENTCODE><VALUE> " 
         ' An Amount of zero sends the payment code alone, without a value.
-        If Amount <> 0 Then sPayment &= Amount
+        If Amount <> 0 Then sPayment &= Amount.ToString(CultureInfo.InvariantCulture)
 
         Dim sData As String = Text1 & Text2 & vbTab & sPayment
 
         Dim bRes As Byte() = SendAndReceive(Commands.Total, sData)
         If bRes IsNot Nothing Then
             ' The first data byte is the payment code. The rest is parsed as the change amount
-            ' using the current culture, so "P12.50" gives "P" and 12.50. An unparseable remainder
+            ' with a decimal point, so "P12.50" gives "P" and 12.50. An unparseable remainder
             ' raises DaisyException.
             PaidCode = Chr(bRes(0))
             Dim value As String = System.Text.ASCIIEncoding.ASCII.GetString(bRes, 1, bRes.Length - 1)
-            If Not Decimal.TryParse(value, Change) Then
+            If Not Decimal.TryParse(value, NumberStyles.Number, CultureInfo.InvariantCulture, Change) Then
                 Throw New DaisyException(String.Format("Unable to parse '{0}' to decimal.", value))
             End If
         End If
@@ -412,9 +410,11 @@ Public Class Daisy
 
     Public Sub OperatorLogout(Optional ByRef AllReceipt As Integer = Nothing, Optional ByRef FiscReceipt As Integer = Nothing)
         Dim bResp As Byte() = SendAndReceive(Commands.CloseFiscal)
-        If bResp IsNot Nothing AndAlso bResp.Length >= 8 Then
-            AllReceipt = BitConverter.ToInt32(bResp, 0)
-            FiscReceipt = BitConverter.ToInt32(bResp, 4)
+        If bResp IsNot Nothing Then
+            ' The same "all,fiscal" answer as OperatorLogin's.
+            Dim counters As String() = Split(System.Text.Encoding.ASCII.GetString(bResp), ",")
+            If counters.Length > 0 Then Integer.TryParse(counters(0), AllReceipt)
+            If counters.Length > 1 Then Integer.TryParse(counters(1), FiscReceipt)
         End If
     End Sub
 #End Region
@@ -453,9 +453,12 @@ Public Class Daisy
         Dim index As Integer = Array.FindIndex(vComData, 0, Function(x As Byte)
                                                                 Return x = 1
                                                             End Function)
-        ' Reads again until a buffer containing SOH (0x01) arrives. Each reread replaces the
-        ' previous buffer instead of adding to it.
+        ' Reads again, Delay ms apart, until a buffer containing SOH (0x01) arrives. Each reread
+        ' replaces the previous buffer instead of adding to it. A wait that brings nothing, as
+        ' after a NAK, raises DaisyException.
         While index = -1
+            Threading.Thread.Sleep(Delay)
+            If mDaisy.BytesToRead = 0 Then Throw New DaisyException("The device sent no answer frame")
             response = mDaisy.ReadExisting
             vComData = mDaisy.Encoding.GetBytes(response)
             index = Array.FindIndex(vComData, 0, Function(x As Byte)

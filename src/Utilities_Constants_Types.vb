@@ -70,10 +70,7 @@ Partial Public Module Utilities
                 Return mPercent
             End Get
             Set(value As Decimal)
-                ' Stores the negated value, so the getter returns the opposite sign of what was
-                ' set: setting 10 reads back as -10. Copying Percent from one Item to another
-                ' flips the sign again, turning -10 back into 10.
-                mPercent = -value
+                mPercent = value
             End Set
         End Property
 

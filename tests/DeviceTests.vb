@@ -39,19 +39,20 @@ Public Class DeviceTests
         Dim paper As String = OnDevice(
             Sub(daisy)
                 Dim all As Integer = -1, fiscal As Integer = -1, code As String = "", amount As Decimal
+                daisy.PrintNonFiscalText("Welcome")
                 daisy.OperatorLogin(1, "123456", all, fiscal)
-                Assert.Equal({0, 0}, {all, fiscal})
-                daisy.Sale("A", 2D, Text1:="Bread")
+                Assert.Equal({1, 0}, {all, fiscal})
+                daisy.Sale("A", 2D, Text1:="Хляб")
                 daisy.SaleAndDisplay(3D, "B", Text1:="Milk", QTY:=2)
                 daisy.Total(Payment:="N", Amount:=5D, PaidCode:=code, Change:=amount)
                 Assert.Equal(("D", 3D), (code, amount))
                 daisy.Total(Payment:="P", Amount:=10D, PaidCode:=code, Change:=amount)
                 Assert.Equal(("R", 7D), (code, amount))
                 daisy.OperatorLogout(all, fiscal)
-                Assert.Equal({1, 1}, {all, fiscal})
-                Assert.Equal("1", daisy.LastDocNumber())
+                Assert.Equal({2, 1}, {all, fiscal})
+                Assert.Equal("2", daisy.LastDocNumber())
             End Sub)
-        Assert.Contains(String.Join(Environment.NewLine, {"0 1,123456", "1 Bread | A+2*1", "4 Milk | B+3*2"}), paper)
+        Assert.Contains(String.Join(Environment.NewLine, {"0 1,123456", "1 Хляб | A+2*1", "4 Milk | B+3*2"}), paper)
     End Sub
 
     <Fact>
@@ -65,8 +66,8 @@ Public Class DeviceTests
                                            daisy.PrintReceipt(items, AmountCard:=5D, AmountCash:=10D, PaidCode:=code, Change:=change)
                                            daisy.OperatorLogout()
                                        End Sub)
-        Assert.Equal(("R", 4D), (code, change))
-        Assert.Contains("4 Bread | A+10*1,-10", paper)
+        Assert.Equal(("R", 2D), (code, change))
+        Assert.Contains("4 Bread | A+10*1,10", paper)
         Assert.Contains("5  | N5", paper)
     End Sub
 
@@ -156,28 +157,32 @@ Public Class DeviceTests
     End Sub
 
     <Fact>
-    Public Sub SaleSendsItsQuantity()
-        Dim items As New List(Of Item) From {New Item With {.productCode = "7", .productName = "Eggs", .TaxGrp = "A", .Price = 2D, .Qty = 3}}
+    Public Sub SaleSendsItsQuantityWhateverTheCulture()
+        Dim items As New List(Of Item) From {New Item With {.productCode = "7", .productName = "Eggs", .TaxGrp = "A", .Price = 2.5D, .Qty = 3}}
         Dim code As String = "", change As Decimal
         Dim paper As String = OnDevice(Sub(daisy)
+                                           CultureInfo.CurrentCulture = New CultureInfo("de-DE")
                                            daisy.OperatorLogin(1, "1")
                                            daisy.PrintReceipt(items, AmountCash:=10D, PaidCode:=code, Change:=change, ShowOnDisplay:=False)
                                        End Sub)
-        Assert.Equal(("R", 4D), (code, change))
-        Assert.Contains("1 7 / Eggs | A+2*3", paper)
+        Assert.Equal(("R", 2.5D), (code, change))
+        Assert.Contains("1 7 / Eggs | A+2.5*3", paper)
     End Sub
 
     <Fact>
     Public Sub SubTotalGivesTheSumAndEachGroupsPart()
-        OnDevice(Sub(daisy)
-                     Dim sums As Decimal() = {-1, -1, -1, -1, -1, -1}
-                     daisy.OperatorLogin(1, "1")
-                     daisy.Sale("A", 2D)
-                     daisy.SaleAndDisplay(1.5D, "B", QTY:=2)
-                     daisy.Sale(" ", 1D)
-                     daisy.SubTotal(sums(0), sums(1), sums(2), sums(3), sums(4), sums(5))
-                     Assert.Equal({6D, 1D, 2D, 3D, 0D, 0D}, sums)
-                 End Sub)
+        Dim paper As String = OnDevice(
+            Sub(daisy)
+                Dim sums As Decimal() = {-1, -1, -1, -1, -1, -1}
+                CultureInfo.CurrentCulture = New CultureInfo("de-DE")
+                daisy.OperatorLogin(1, "1")
+                daisy.Sale("A", 2D)
+                daisy.SaleAndDisplay(1.5D, "B", QTY:=2)
+                daisy.Sale(" ", 1D)
+                daisy.SubTotal(sums(0), sums(1), sums(2), sums(3), sums(4), sums(5))
+                Assert.Equal({6D, 1D, 2D, 3D, 0D, 0D}, sums)
+            End Sub)
+        Assert.Contains("3 11" & Environment.NewLine, paper)
     End Sub
 
     <Fact>

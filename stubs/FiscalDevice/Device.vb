@@ -18,6 +18,7 @@ Public Class Device
     Private Const SOH As Byte = &H1, ETX As Byte = &H3, DIVIDER As Byte = &H4, SEP As Byte = &H5, NAK As Byte = &H15
     Private Const TaxRates As String = "18.00,0.00,0.00,0.00" ' A, B, V, G in percent
     Private Shared ReadOnly Latin1 As System.Text.Encoding = System.Text.Encoding.Latin1
+    Private Shared ReadOnly Cyrillic As System.Text.Encoding = System.Text.CodePagesEncodingProvider.Instance.GetEncoding(1251)
 
     ''' <summary>The slave's path (/dev/pts/N), which a client opens as its serial port.</summary>
     Public ReadOnly Path As String
@@ -83,12 +84,18 @@ Public Class Device
     End Function
 
     ''' <summary>Checks a frame SOH LEN SEQ CMD DATA 05 BCC ETX, carries out its command and frames
-    ''' the answer SOH LEN SEQ CMD DATA 04 S0..S5 05 BCC ETX; a bad frame gets NAK.</summary>
+    ''' the answer SOH LEN SEQ CMD DATA 04 S0..S5 05 BCC ETX; a bad frame, or data that it cannot
+    ''' read, gets NAK.</summary>
     Private Function Answer(ByVal frame As Byte()) As Byte()
         Dim sepAt As Integer = frame.Length - 6
         If sepAt < 3 OrElse frame(1) <> &H20 + sepAt OrElse frame(sepAt) <> SEP OrElse
            Not Bcc(frame.Skip(1).Take(sepAt)).SequenceEqual(frame.Skip(sepAt + 1).Take(4)) Then Return {NAK}
-        Dim data As String = Execute(ChrW(frame(3)), Latin1.GetString(frame, 4, sepAt - 4))
+        Dim data As String
+        Try
+            data = Execute(ChrW(frame(3)), Cyrillic.GetString(frame, 4, sepAt - 4))
+        Catch ex As FormatException
+            Return {NAK}
+        End Try
         Dim body As New List(Of Byte) From {0, frame(2), frame(3)}
         body.AddRange(Latin1.GetBytes(data & ChrW(DIVIDER) & Status() & ChrW(SEP)))
         body(0) = CByte(&H20 + body.Count)
@@ -103,9 +110,9 @@ Public Class Device
         Return New String(s)
     End Function
 
-    ''' <summary>The two document counters, all and fiscal, as two Int32, low byte first.</summary>
+    ''' <summary>The two document counters as text, "all,fiscal".</summary>
     Private Function Counters() As String
-        Return Latin1.GetString(BitConverter.GetBytes(AllDocuments).Concat(BitConverter.GetBytes(FiscalDocuments)).ToArray())
+        Return AllDocuments & "," & FiscalDocuments
     End Function
 
     Private Shared Function Amount(ByVal text As String) As Decimal
