@@ -252,8 +252,7 @@ Public Class Daisy
     ''' </summary>
     Public Sub PrintNonFiscalText(ByVal Text As String)
         SendAndReceive(Commands.OpenNonFiscal)
-        ' The text is cut to 28 characters, the same as FDConstants.COMMENT_LEN.
-        SendAndReceive(Commands.PrintNonFiscalText, Left(Text, 28))
+        SendAndReceive(Commands.PrintNonFiscalText, Left(Text, FDConstants.COMMENT_LEN))
         SendAndReceive(Commands.CloseNonFiscal)
     End Sub
 
@@ -266,10 +265,10 @@ Public Class Daisy
         ' Only the trimmed password is checked against the six-character limit and sent.
         OperatorPassword = OperatorPassword.Trim()
         If (OperatorID < 1 OrElse OperatorID > FDConstants.OPER_MAX_CNT) Then
-            Throw New DaisyException(200)
+            Throw New DaisyException(FDStatusCodes.INVALID_OPERATOR_NUMBER)
         End If
         If (OperatorPassword.Length > FDConstants.OPER_MAX_PASS) Then
-            Throw New DaisyException(201)
+            Throw New DaisyException(FDStatusCodes.INVALID_OPERATOR_PASSWORD)
         End If
         ' Sent as "id,password", for example "3,1234".
         Dim bResp As Byte() = SendAndReceive(Commands.OpenFiscal, String.Format("{0},{1}", OperatorID, OperatorPassword))
@@ -286,10 +285,10 @@ Public Class Daisy
     ' <TEXT>:<TEXT> - Comment 1 Comment 2 – meaning that receipt allows two lines of comments
     ' <TAXGR>-Tax group is one symbol – A,B,V,G
     Public Sub Sale(ByVal TaxGr As String, ByVal Price As Decimal, Optional ByVal Sigh As String = "+", Optional ByVal Text1 As String = "", Optional ByVal Text2 As String = "", Optional ByVal QTY As Decimal = 1, Optional ByVal Percent As Decimal = 0, Optional ByVal Netto As Decimal = 0)
-        If Not String.IsNullOrWhiteSpace(Text1) Then Text1 = Left(Text1, 28)
+        If Not String.IsNullOrWhiteSpace(Text1) Then Text1 = Left(Text1, FDConstants.COMMENT_LEN)
         ' A line feed splits the two comment lines. A tab separates the comments from the tax
         ' group.
-        If Not String.IsNullOrWhiteSpace(Text2) Then Text2 = vbLf & Left(Text2, 28)
+        If Not String.IsNullOrWhiteSpace(Text2) Then Text2 = vbLf & Left(Text2, FDConstants.COMMENT_LEN)
 
         Dim sSingleCH As String = "*" & QTY.ToString(CultureInfo.InvariantCulture)
         Dim sPercent As String = "" : If Percent <> 0 Then sPercent = "," & Percent.ToString(CultureInfo.InvariantCulture)
@@ -310,7 +309,7 @@ Public Class Daisy
         Dim sPercent As String = "" : If Percent <> 0 Then sPercent = "," & Percent.ToString(CultureInfo.InvariantCulture)
         Dim sNetto As String = "" : If Netto <> 0 Then sNetto = "$" & Netto.ToString(CultureInfo.InvariantCulture)
 
-        If Not String.IsNullOrWhiteSpace(Text1) Then Text1 = Left(Text1, 28)
+        If Not String.IsNullOrWhiteSpace(Text1) Then Text1 = Left(Text1, FDConstants.COMMENT_LEN)
         Dim sData As String = Text1 & vbTab & TaxGr & Sigh & Price.ToString(CultureInfo.InvariantCulture) & sSingleCH & sPercent & sNetto
 
         SendAndReceive(Commands.SaleAndDisplay, sData)
@@ -368,8 +367,8 @@ Public Class Daisy
     Public Sub Total(Optional Text1 As String = "", Optional ByVal Text2 As String = "", Optional ByVal Payment As String = "P", Optional ByVal Amount As Decimal = 0, Optional ByRef PaidCode As String = "", Optional ByRef Change As Decimal = 0)
         ' Both comment lines are cut to 28 characters. The second line is prefixed with a line
         ' feed only when it has text.
-        Text1 = Left(Text1, 28)
-        If Not String.IsNullOrWhiteSpace(Text2) Then Text2 = vbLf & Left(Text2, 28)
+        Text1 = Left(Text1, FDConstants.COMMENT_LEN)
+        If Not String.IsNullOrWhiteSpace(Text2) Then Text2 = vbLf & Left(Text2, FDConstants.COMMENT_LEN)
 
         ' "P" means cash "N" means card Amount means the amount
         Dim sPayment As String = ""
@@ -451,7 +450,7 @@ Public Class Daisy
         If String.IsNullOrWhiteSpace(response) Then Return Nothing
         Dim vComData() As Byte = mDaisy.Encoding.GetBytes(response)
         Dim index As Integer = Array.FindIndex(vComData, 0, Function(x As Byte)
-                                                                Return x = 1
+                                                                Return x = SOH
                                                             End Function)
         ' Reads again, Delay ms apart, until a buffer containing SOH (0x01) arrives. Each reread
         ' replaces the previous buffer instead of adding to it. A wait that brings nothing, as
@@ -462,7 +461,7 @@ Public Class Daisy
             response = mDaisy.ReadExisting
             vComData = mDaisy.Encoding.GetBytes(response)
             index = Array.FindIndex(vComData, 0, Function(x As Byte)
-                                                     Return x = 1
+                                                     Return x = SOH
                                                  End Function)
 
         End While
@@ -481,7 +480,7 @@ Public Class Daisy
         ' the divider is at 6 and the data length is 2. The status bytes after the divider are not
         ' returned.
         Dim iDataLength = Array.FindIndex(vComData, 4, Function(x As Byte)
-                                                           Return x = 4
+                                                           Return x = DIVIDER
                                                        End Function)
         ' If there is no divider, FindIndex gives -1, which becomes -5 here. That, like an empty
         ' data field, yields Nothing.
@@ -541,7 +540,7 @@ Public Class Daisy
 
     Public Sub SetOperatorName(ByVal OperatorID As Integer, ByVal Password As String, ByVal Name As String)
         If (OperatorID < 1 Or OperatorID > FDConstants.OPER_MAX_CNT) Then
-            Throw New DaisyException(200)
+            Throw New DaisyException(FDStatusCodes.INVALID_OPERATOR_NUMBER)
         End If
         ' The name is cut to NAME_LEN (20) characters.
         Name = Left(Name, FDConstants.NAME_LEN)
