@@ -180,7 +180,7 @@ Public Class Daisy
         ' The checksum adds LEN, SEQ, CMD, every data byte and SEP. SOH is not part of the sum.
         Dim CheckSum As Integer = Convert.ToInt32(SENDPACK_LEN) + Convert.ToInt32(SEQ) + Convert.ToInt32(CMD) + Convert.ToInt32(SEP)
         For Each b As Byte In baData
-             CheckSum += Convert.ToInt32(b)
+             CheckSum += b
         Next
         ' Build the checksum bytes
         Dim b3 As Byte = (CheckSum And &HF000) >> 12
@@ -194,7 +194,6 @@ Public Class Daisy
 
         BCC = {b3, b2, b1, b0}
 
-        Dim bPort As Byte()
         Using stream As MemoryStream = New MemoryStream()
             Dim writer As BinaryWriter = New BinaryWriter(stream)
             ' The frame order is SOH, LEN, SEQ, CMD, DATA, SEP, BCC, ETX. The device expects
@@ -207,10 +206,8 @@ Public Class Daisy
             writer.Write(SEP)
             writer.Write(BCC)
             writer.Write(ETX)
-            bPort = stream.ToArray()
+            Return stream.ToArray()
         End Using
-
-        Return bPort
     End Function
 
     ''' <summary>
@@ -224,7 +221,6 @@ Public Class Daisy
             For i As Integer = 0 To Arr.Length - 1 Step 2
                 writer.Write(Arr(i))
             Next
-            writer = Nothing
             Return stream.ToArray()
         End Using
     End Function
@@ -466,13 +462,12 @@ Public Class Daisy
 
         End While
         ' Drops everything before SOH, so index 0 is SOH, 1 is LEN, 2 is SEQ, 3 is CMD.
-        Dim tmpRes() As Byte = Array.CreateInstance(GetType(Byte), vComData.Length - index)
+        Dim tmpRes(vComData.Length - index - 1) As Byte
         Array.Copy(vComData, index, tmpRes, 0, vComData.Length - index)
         vComData = tmpRes
         If vComData.Length <= 1 Then
             Return Nothing
         End If
-        Dim byLength = vComData(1)
         If vComData.Length <= 3 Then
             Return Nothing
         End If

@@ -536,9 +536,9 @@ Partial Public Module Utilities
                 Exit Select
         End Select
 
-        ' CStr gives the plain integer with no padding, so code 1 shows as "[1]" and -1 shows as
+        ' The code is the plain integer with no padding, so code 1 shows as "[1]" and -1 shows as
         ' "[-1]".
-        Return msg & "[" & CStr(ErrCode) & "] " & i
+        Return msg & "[" & ErrCode & "] " & i
     End Function
 
 #End Region
