@@ -1,6 +1,5 @@
 Imports System.IO.Ports
 
-Imports Utilities
 Imports System.IO
 Imports DaisyConnector.Utilities
 Imports DaisyConnector.Daisy
@@ -414,7 +413,7 @@ Public Class Daisy
     End Sub
 #End Region
 
-#Region "Own logic"
+#Region "Sending, receiving and further commands"
     Dim mErrorOccurred As Boolean = False
     Dim mDeviceStatus As Integer = 0
     Dim sCOMData As String = ""
