@@ -210,20 +210,6 @@ Public Class Daisy
     End Function
 
     ''' <summary>
-    ''' Keeps the bytes at even indexes, which for UTF-16LE input is the low byte of each character.
-    ''' "AB" arrives as 41 00 42 00 and leaves as 41 42. A character above U+00FF is reduced to its
-    ''' low byte.
-    ''' </summary>
-    Private Function RemoveSecondBytes(ByVal Arr As Byte()) As Byte()
-        Using stream As MemoryStream = New MemoryStream()
-            Dim writer As BinaryWriter = New BinaryWriter(stream)
-            For i As Integer = 0 To Arr.Length - 1 Step 2
-                writer.Write(Arr(i))
-            Next
-            Return stream.ToArray()
-        End Using
-    End Function
-    ''' <summary>
     ''' This counter is Shared, so every Daisy instance in the process draws from the same sequence.
     ''' </summary>
     Private Shared mSequence As Byte = &H20
@@ -464,9 +450,6 @@ Public Class Daisy
         Dim tmpRes(vComData.Length - index - 1) As Byte
         Array.Copy(vComData, index, tmpRes, 0, vComData.Length - index)
         vComData = tmpRes
-        If vComData.Length <= 1 Then
-            Return Nothing
-        End If
         If vComData.Length <= 3 Then
             Return Nothing
         End If
